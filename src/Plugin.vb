@@ -199,7 +199,7 @@ Public Class Plugin
                         CountLow += 1
                     End If
                 Next
-                If AM.GetLanguage = enumLanguage.German Then
+                If AM.GetLanguage = enumActVersion.German Then
                     hightext = "Firmen"
                     lowtext = "Abteilungen"
                     ' The singular form is used only for exactly 1. A count of 0 keeps the plural.
@@ -237,7 +237,7 @@ Public Class Plugin
                         CountLow += 1
                     End If
                 Next
-                If AM.GetLanguage = enumLanguage.German Then
+                If AM.GetLanguage = enumActVersion.German Then
                     hightext = "Gruppen"
                     lowtext = "Untergruppen"
                     If CountHigh = 1 Then
@@ -269,7 +269,7 @@ Public Class Plugin
                 ' "Total" never changes form.
                 CountLow = cmp.GetContacts(Nothing).Count
                 CountHigh = cmp.GetLinkedContacts(Nothing).Count
-                If AM.GetLanguage = enumLanguage.German Then
+                If AM.GetLanguage = enumActVersion.German Then
                     hightext = "verlinkte Kontakte"
                     lowtext = "Gesamt"
                     If CountHigh = 1 Then
@@ -294,7 +294,7 @@ Public Class Plugin
                 ' e.g. "(1 static contact / 4 Total)".
                 CountLow = grp.GetContacts(Nothing).Count
                 CountHigh = grp.GetStaticContacts(Nothing).Count
-                If AM.GetLanguage = enumLanguage.German Then
+                If AM.GetLanguage = enumActVersion.German Then
                     hightext = "statische Kontakte"
                     lowtext = "Gesamt"
                     If CountHigh = 1 Then
@@ -323,7 +323,7 @@ Public Class Plugin
 
         Dim DemoText As String = ""
 
-        If AM.GetLanguage = enumLanguage.German Then
+        If AM.GetLanguage = enumActVersion.German Then
 
             ' Unlicensed copies show " (DEMO)" after every action text. The ten-minute limit
             ' itself is enforced in CMM_ItemClick.
@@ -504,7 +504,7 @@ Public Class Plugin
         ' passed since the last logon, an unlicensed click only shows the message.
         If AM.gLicenser.Licensed = False Then
             If StartDate.AddMinutes(10) < Now Then
-                If AM.GetLanguage = enumLanguage.German Then
+                If AM.GetLanguage = enumActVersion.German Then
                     MsgBox("DEMO Version arbeitet nur die ersten 10 Min. jeder ACT Sitzung. Bitte kontaktieren Sie Ihren ACT Admin.", MsgBoxStyle.Information, "ListViewExtension AddOn")
                 Else
                     MsgBox("DEMO Version only works the first 10 min. of every ACT session. Please contact your Act Admin.", MsgBoxStyle.Information, "ListViewExtension AddOn")
