@@ -62,6 +62,26 @@ Public Class Session
         Next
     End Sub
 
+    ''' <summary>
+    ''' Makes the named record the grid's current row, as a click on it does.
+    ''' </summary>
+    Public Sub SetRow(ByVal Name As String)
+        Grid.Row = Array.IndexOf(Names(), Name) + 1
+    End Sub
+
+    ''' <summary>
+    ''' Opens the list view of a grid named as in the entry keys: ContactList, CompanyList,
+    ''' GroupList or OppList.
+    ''' </summary>
+    Public Sub ShowList(ByVal Kind As String)
+        Select Case Kind
+            Case "ContactList" : App.UIContactManager.ShowListView()
+            Case "CompanyList" : App.UICompanyManager.ShowListView()
+            Case "GroupList" : App.UIGroupManager.ShowListView()
+            Case "OppList" : App.UIOpportunityManager.ShowListView()
+        End Select
+    End Sub
+
     Public Function Names() As String()
         Return Grid.Items.Cast(Of Object).Select(Function(R) CStr(R.Name)).ToArray
     End Function
@@ -87,7 +107,7 @@ Public Class Session
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        App.MainWindow.Close()
+        App.MainWindow.Hide()
         App.ActFramework.SqlServer.Stop()
         File.Delete(Path.Combine(Folder, "ListViewExtension_demo.ini"))
     End Sub
