@@ -1,5 +1,6 @@
 ' Does the host's part for the add-on: creates the ACT! host stand-in, opens a database script
-' (the demo by default), loads the plug-in, logs on and shows the main window.
+' (the demo by default), loads the plug-in, logs on and shows the main window; unloads the plug-in
+' when the window closes.
 ' Options: --db FILE.sql, --version N (the host's major version, 12 by default), --user NAME (the
 ' database's first user by default), --port N (the SQL Server stand-in's, 14330 by default).
 Imports System.IO
@@ -21,6 +22,7 @@ Module Start
         Plugin.OnLoad(App)
         App.LogOn(Options("--user"))
         Application.Run(App.MainWindow)
+        Plugin.OnUnLoad()
     End Sub
 
 End Module

@@ -41,9 +41,9 @@ Namespace Act.Framework
         ''' accessors.
         ''' </summary>
         Public Sub LogOn(ByVal UserName As String)
-            Dim Found = Query("SELECT USERID, NAME FROM TBL_USER WHERE NAME = @p0 OR @p0 IS NULL ORDER BY ROWID LIMIT 1", UserName)
+            Dim Found = Query("SELECT USERID FROM TBL_USER WHERE NAME = @p0 OR @p0 IS NULL ORDER BY ROWID LIMIT 1", UserName)
             If Found.Count = 0 Then Throw New ArgumentException("No such user: " & UserName)
-            CurrentUser = New User With {.ID = Found(0)(0), .Name = Found(0)(1)}
+            CurrentUser = New User With {.ID = Found(0)(0)}
             Contacts.Load(Me, "SELECT CONTACTID, NAME, COMPANYID FROM TBL_CONTACT WHERE CONTACTID IN " &
                 "(SELECT CONTACTID FROM TBL_CONTACT_ACL INNER JOIN TBL_USER_ACCESSOR_ENUM ON TBL_CONTACT_ACL.ACCESSORID = TBL_USER_ACCESSOR_ENUM.ACCESSORID " &
                 "WHERE TBL_USER_ACCESSOR_ENUM.USERID = @p0) ORDER BY NAME", CurrentUser.ID)
@@ -83,7 +83,6 @@ Namespace Act.Framework
 
     Public Class User
         Public ID As Guid
-        Public Name As String
     End Class
 
     ''' <summary>

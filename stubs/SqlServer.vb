@@ -92,6 +92,9 @@ Namespace Act.Framework
             Catch ex As ObjectDisposedException
             End Try
             C.Close()
+            SyncLock Clients
+                Clients.Remove(C)
+            End SyncLock
         End Sub
 
         ''' <summary>
