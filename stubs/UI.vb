@@ -220,9 +220,7 @@ Namespace Act.UI
         End Sub
 
         Public Sub ShowAllContacts()
-            Dim All = App.ActFramework.Contacts.GetAll
-            App.ApplicationState.SetCurrentContactList(All, App.ActFramework.Lookups.LookupContacts(All))
-            ShowListView()
+            App.UILookupManager.LookupContactsAndShowView(App.ActFramework.Contacts.GetAll)
         End Sub
 
     End Class
