@@ -43,6 +43,10 @@ Public Class Config
     End Sub
 
     Public Sub WriteConfig()
+        ' Writes to the file that ReadConfig read, "1" for an option that is on.
+        INIWrite("Config", "Log", IIf(WithLog, "1", "0"))
+        INIWrite("Config", "ShowCompanyCount", IIf(ShowCompanyCount, "1", "0"))
+        INIWrite("Config", "ShowGroupCount", IIf(ShowGroupCount, "1", "0"))
     End Sub
 
 

@@ -90,4 +90,23 @@ Public Class LogonTests
         Assert.Equal("none", Config.IniReadString("Config", "Missing", "none", 100, Ini))
     End Sub
 
+    <Fact>
+    Public Sub WrittenOptionsGoToTheDatabaseIniAndAreReadBack()
+        Using S As New Session(Ini:="Log=1" & vbCrLf & "ShowCompanyCount=0")
+            Dim AM As Act.ACt.ActManager = S.Field("AM").GetValue(S.Plugin)
+            Dim BaseIni = Path.Combine(Session.Folder, "ListViewExtension.ini")
+            Dim Base = File.ReadAllText(BaseIni)
+            AM.Config.WithLog = False
+            AM.Config.ShowCompanyCount = True
+            AM.Config.ShowGroupCount = False
+            AM.Config.WriteConfig()
+            Dim Fresh As New ListViewExtension.Config(AM, BaseIni)
+            Fresh.ReadConfig()
+            Assert.False(Fresh.WithLog)
+            Assert.True(Fresh.ShowCompanyCount)
+            Assert.False(Fresh.ShowGroupCount)
+            Assert.Equal(Base, File.ReadAllText(BaseIni))
+        End Using
+    End Sub
+
 End Class
