@@ -6,10 +6,12 @@ Public Class Config
     Private AM As Act.ACt.ActManager
 
     Private INIFile As String
+    Private BaseINIFile As String
 
     Sub New(ActManager As Act.Act.ActManager, IniFileName As String)
         AM = ActManager
         INIFile = IniFileName
+        BaseINIFile = IniFileName
     End Sub
 
     Private Sub ReMap()
@@ -17,7 +19,8 @@ Public Class Config
             ' Drops the last four characters, assuming a ".ini" extension, and inserts the
             ' database name: "C:\x\lv.ini" with database "Sales" becomes "C:\x\lv_Sales.ini". Any
             ' exception leaves the base file in use.
-            Dim ms As String = INIFile.Substring(0, INIFile.Length - 4)
+            INIFile = BaseINIFile
+            Dim ms As String = BaseINIFile.Substring(0, BaseINIFile.Length - 4)
             ms = ms & "_" & AM.AppFramework.CurrentDatabase & ".ini"
             ' Without a database-specific file, the base file stays in effect.
             If System.IO.File.Exists(ms) Then

@@ -146,16 +146,20 @@ Public Class ContextMenuManager
                         Case AM.ActNames(enumNames.OpportunityListView)
 
                             ' The opportunity grid is tried in order: by the fixed child path,
-                            ' then by name, then by type. Each later step runs only while the name
-                            ' still differs from "oppGrid".
+                            ' then by name, then by type. Each later step runs only while no grid
+                            ' named "oppGrid" has been found.
                             If GC.Grid.Name <> "oppGrid" Then
-                                GC.Grid = ctl.Controls(1).Controls(2)
+                                Try
+                                    GC.Grid = ctl.Controls(1).Controls(2)
+                                Catch ex As Exception
+
+                                End Try
                             End If
                             If GC.Grid.Name <> "oppGrid" Then
                                 GC.Grid = Me.GetControlByName(ctl, "oppGrid")
 
                             End If
-                            If GC.Grid.Name <> "oppGrid" Then
+                            If GC.Grid Is Nothing OrElse GC.Grid.Name <> "oppGrid" Then
                                 GC.Grid = Me.GetControlByType(ctl, "Act.Shared.Windows.Forms.ActFlexGrid")
                             End If
                             GC.GridType = enumGridTypes.enumOpportunityListGrid
@@ -184,7 +188,7 @@ Public Class ContextMenuManager
                         If GC.Grid.Name <> "oppGrid" Then
                             GC.Grid = Me.GetControlByName(ctl, "oppGrid")
                         End If
-                        If GC.Grid.Name <> "oppGrid" Then
+                        If GC.Grid Is Nothing OrElse GC.Grid.Name <> "oppGrid" Then
                             GC.Grid = Me.GetControlByType(ctl, "Act.Shared.Windows.Forms.ActFlexGrid")
                         End If
                         GC.GridType = enumGridTypes.enumOpportunityListGrid
@@ -388,8 +392,9 @@ Public Class ContextMenuManager
         Next
         M = New MenuItem
         ' Owner-draw makes MeasureItem and DrawItem fire. Both hand off to the host's menuImage
-        ' object so the custom items are sized and drawn like the built-in ones.
-        M.OwnerDraw = True
+        ' object so the custom items are sized and drawn like the built-in ones. Without that
+        ' object the items are drawn as plain menu items.
+        M.OwnerDraw = View IsNot Nothing
         M.Text = CME.Caption
         M.Tag = CME.EntryKey
 

@@ -653,12 +653,12 @@ Public Class Plugin
 
                     Dim Table As New DataTable("IDs")
 
-                    ' A contact qualifies only if it has no company and no TBL_GROUP_CONTACT row,
-                    ' and is accessible to the current user.
+                    ' A contact qualifies only if it has no TBL_GROUP_CONTACT row and is
+                    ' accessible to the current user.
                     Dim sql As String = "SELECT DISTINCT TBL_CONTACT.CONTACTID FROM TBL_CONTACT INNER JOIN " & _
                         "TBL_CONTACT_ACL ON TBL_CONTACT.CONTACTID = TBL_CONTACT_ACL.CONTACTID INNER JOIN " & _
                         "TBL_USER_ACCESSOR_ENUM ON TBL_CONTACT_ACL.ACCESSORID = TBL_USER_ACCESSOR_ENUM.ACCESSORID LEFT OUTER JOIN " & _
-                        "TBL_GROUP_CONTACT ON TBL_CONTACT.CONTACTID = TBL_GROUP_CONTACT.CONTACTID WHERE (TBL_CONTACT.COMPANYID IS NULL) AND (TBL_USER_ACCESSOR_ENUM.USERID = " & _
+                        "TBL_GROUP_CONTACT ON TBL_CONTACT.CONTACTID = TBL_GROUP_CONTACT.CONTACTID WHERE (TBL_USER_ACCESSOR_ENUM.USERID = " & _
                         "@UserID) AND  (TBL_GROUP_CONTACT.GROUPID IS NULL)"
 
                     Dim cmd As New SqlDataAdapter(sql, AM.GetConnectionString)

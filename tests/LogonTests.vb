@@ -46,6 +46,34 @@ Public Class LogonTests
         End Using
     End Sub
 
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub AnOpportunityGridWithAnotherNameIsFoundByItsType(ByVal InPanelBeforePanelMain As Boolean)
+        Using S As New Session
+            S.ShowList("OppList")
+            Dim Grid = S.Grid
+            Grid.Name = "flexGrid"
+            If InPanelBeforePanelMain Then
+                Dim Panel As New Panel
+                Panel.Controls.AddRange({New Label, Grid})
+                S.App.CurrentView.Controls.Add(Panel)
+                S.App.CurrentView.Controls.SetChildIndex(Panel, 0)
+            End If
+            Assert.True(S.Wait(Function() S.Entries().Count > 0, 2.5))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WithoutTheViewsMenuImageTheEntriesStillShowAndWork()
+        Using S As New Session
+            GetType(Act.UI.View).GetField("menuImage", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(S.App.CurrentView, Nothing)
+            S.SelectRows("Anna Adams")
+            S.Click("ListViewExtension.ContactList.ShowCompanies")
+            Assert.Equal({"Acme Ltd"}, S.Names())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub TenMinutesAfterLogonAClickOnlyShowsTheDemoMessage()
         Using S As New Session

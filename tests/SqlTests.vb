@@ -20,7 +20,8 @@ Public Class SqlTests
     Public Sub ContactsWithoutStaticGroupsLeaveOutGroupMembers()
         Using S As New Session
             S.Click("ListViewExtension.ContactList.ContactsWithoutStaticGroups")
-            Assert.Equal({"Finn Fox", "Hugo Hill"}, S.Names())
+            ' Ben Brown has a company and is only a dynamic member of a group.
+            Assert.Equal({"Ben Brown", "Finn Fox", "Hugo Hill"}, S.Names())
         End Using
     End Sub
 
