@@ -491,9 +491,9 @@ Public Class Plugin
     ''' </summary>
     Private Sub CMM_ItemClick(ByVal ItemKey As String, ByVal Grid As Object, ByVal CurrentRow As Object) Handles CMM.ItemClick
 
-        ' Despite its name, this list collects the IDs of whatever record type the chosen action
-        ' targets: companies, contacts, groups or opportunities.
-        Dim CompanyList As New ArrayList
+        ' Collects the IDs of whatever record type the chosen action targets: companies, contacts,
+        ' groups or opportunities.
+        Dim IDList As New ArrayList
 
         Dim Cmp As Act.Framework.Companies.Company
         Dim Cnt As Act.Framework.Contacts.Contact
@@ -540,8 +540,8 @@ Public Class Plugin
                                 ' Contains check adds each company once. Example: three contacts,
                                 ' two at the same company and one without a company, yield one ID.
                                 If Cnt.CompanyID.Equals(System.Guid.Empty) = False Then
-                                    If CompanyList.Contains(Cnt.CompanyID) = False Then
-                                        CompanyList.Add(Cnt.CompanyID)
+                                    If IDList.Contains(Cnt.CompanyID) = False Then
+                                        IDList.Add(Cnt.CompanyID)
                                     End If
                                 End If
                             Catch ex As Exception
@@ -552,9 +552,9 @@ Public Class Plugin
                         AM.Log("###1 -> " & ex.Message)
                     End Try
 
-                    AM.Log("IDs Count -> " & CStr(CompanyList.Count))
+                    AM.Log("IDs Count -> " & CStr(IDList.Count))
 
-                    ShowCompanies(AM.GetCompaniesByID(CompanyList))
+                    ShowCompanies(AM.GetCompaniesByID(IDList))
 
                     AM.Log("Ready")
 
@@ -575,10 +575,10 @@ Public Class Plugin
                     cmd.Fill(Table)
 
                     For Each row In Table.Rows
-                        CompanyList.Add(row.Item(0))
+                        IDList.Add(row.Item(0))
                     Next
 
-                    ShowContacts(AM.GetContactsByID(CompanyList))
+                    ShowContacts(AM.GetContactsByID(IDList))
 
                 Case "ListViewExtension.ContactList.ContactsOpportunities"
 
@@ -594,10 +594,10 @@ Public Class Plugin
                     cmd.Fill(Table)
 
                     For Each row In Table.Rows
-                        CompanyList.Add(row.Item(0))
+                        IDList.Add(row.Item(0))
                     Next
 
-                    ShowOpps(AM.GetOpportunitiesByID(CompanyList))
+                    ShowOpps(AM.GetOpportunitiesByID(IDList))
 
                 Case "ListViewExtension.CompanyList.CompaniesWithoutContacts"
 
@@ -611,10 +611,10 @@ Public Class Plugin
                     cmd.Fill(Table)
 
                     For Each row In Table.Rows
-                        CompanyList.Add(row.Item(0))
+                        IDList.Add(row.Item(0))
                     Next
 
-                    ShowCompanies(AM.GetCompaniesByID(CompanyList))
+                    ShowCompanies(AM.GetCompaniesByID(IDList))
 
                 Case "ListViewExtension.CompanyList.ShowOpportunities"
 
@@ -627,10 +627,10 @@ Public Class Plugin
                     cmd.Fill(Table)
 
                     For Each row In Table.Rows
-                        CompanyList.Add(row.Item(0))
+                        IDList.Add(row.Item(0))
                     Next
 
-                    ShowOpps(AM.GetOpportunitiesByID(CompanyList))
+                    ShowOpps(AM.GetOpportunitiesByID(IDList))
 
                 Case "ListViewExtension.GroupList.ShowOpportunities"
 
@@ -643,10 +643,10 @@ Public Class Plugin
                     cmd.Fill(Table)
 
                     For Each row In Table.Rows
-                        CompanyList.Add(row.Item(0))
+                        IDList.Add(row.Item(0))
                     Next
 
-                    ShowOpps(AM.GetOpportunitiesByID(CompanyList))
+                    ShowOpps(AM.GetOpportunitiesByID(IDList))
 
                 Case "ListViewExtension.ContactList.ContactsWithoutStaticGroups"
                     AM.Log("Start")
@@ -667,10 +667,10 @@ Public Class Plugin
                     cmd.Fill(Table)
 
                     For Each row In Table.Rows
-                        CompanyList.Add(row.Item(0))
+                        IDList.Add(row.Item(0))
                     Next
 
-                    ShowContacts(AM.GetContactsByID(CompanyList))
+                    ShowContacts(AM.GetContactsByID(IDList))
 
                 Case "ListViewExtension.CompanyList.SearchExclude"
 
@@ -681,11 +681,11 @@ Public Class Plugin
                     ' visited.
                     For i = 1 To CInt(Grid.Rows.Count - 1)
                         If Grid.Rows(i).Selected = False Then
-                            CompanyList.Add(Grid.Rows(i).DataSource.ID)
+                            IDList.Add(Grid.Rows(i).DataSource.ID)
                         End If
                     Next
 
-                    ShowCompanies(AM.GetCompaniesByID(CompanyList))
+                    ShowCompanies(AM.GetCompaniesByID(IDList))
 
                 Case "ListViewExtension.CompanyList.SearchInclude"
 
@@ -694,10 +694,10 @@ Public Class Plugin
                     ' Iterates over the selected rows collection itself, so the bounds are 0 to
                     ' Count - 1.
                     For i = 0 To CInt(Grid.Rows.Selected.Count - 1)
-                        CompanyList.Add(Grid.Rows.Selected(i).DataSource.ID)
+                        IDList.Add(Grid.Rows.Selected(i).DataSource.ID)
                     Next
 
-                    ShowCompanies(AM.GetCompaniesByID(CompanyList))
+                    ShowCompanies(AM.GetCompaniesByID(IDList))
 
                 Case "ListViewExtension.CompanyList.CheckAll"
 
@@ -730,12 +730,12 @@ Public Class Plugin
 
                         ' Only linked contacts are collected, not every contact of the company.
                         For Each Cnt In Cmp.GetLinkedContacts(Nothing)
-                            CompanyList.Add(Cnt.ID)
+                            IDList.Add(Cnt.ID)
                         Next
 
                     Next
 
-                    ShowContacts(AM.GetContactsByID(CompanyList))
+                    ShowContacts(AM.GetContactsByID(IDList))
 
                 Case "ListViewExtension.GroupList.SearchExclude"
 
@@ -743,21 +743,21 @@ Public Class Plugin
 
                     For i = 1 To CInt(Grid.Rows.Count - 1)
                         If Grid.Rows(i).Selected = False Then
-                            CompanyList.Add(Grid.Rows(i).DataSource.ID)
+                            IDList.Add(Grid.Rows(i).DataSource.ID)
                         End If
                     Next
 
-                    ShowGroups(AM.GetGroupsByID(CompanyList))
+                    ShowGroups(AM.GetGroupsByID(IDList))
 
                 Case "ListViewExtension.GroupList.SearchInclude"
 
                     Dim i As Integer
 
                     For i = 0 To CInt(Grid.Rows.Selected.Count - 1)
-                        CompanyList.Add(Grid.Rows.Selected(i).DataSource.ID)
+                        IDList.Add(Grid.Rows.Selected(i).DataSource.ID)
                     Next
 
-                    ShowGroups(AM.GetGroupsByID(CompanyList))
+                    ShowGroups(AM.GetGroupsByID(IDList))
 
                 Case "ListViewExtension.GroupList.CheckAll"
 
@@ -789,12 +789,12 @@ Public Class Plugin
                         ' GetContacts returns all group contacts, the same total the group detail
                         ' count uses, not only the static members.
                         For Each Cnt In Grp.GetContacts(Nothing)
-                            CompanyList.Add(Cnt.ID)
+                            IDList.Add(Cnt.ID)
                         Next
 
                     Next
 
-                    ShowContacts(AM.GetContactsByID(CompanyList))
+                    ShowContacts(AM.GetContactsByID(IDList))
 
                 Case "ListViewExtension.OppList.ShowAll"
 
@@ -828,17 +828,17 @@ Public Class Plugin
                         CurrentDataSource = Grid.Rows.Selected(i).DataSource
                         If AM.ActVersion >= 12 Then
                             For Each Cnt In CurrentDataSource.GetContacts(Nothing)
-                                CompanyList.Add(Cnt.ID)
+                                IDList.Add(Cnt.ID)
                             Next
                         Else
                             Cnt = CurrentDataSource.GetContact(AM.AppFramework.Contacts)
                             If Cnt Is Nothing = False Then
-                                CompanyList.Add(Cnt.ID)
+                                IDList.Add(Cnt.ID)
                             End If
                         End If
                     Next
 
-                    ShowContacts(AM.GetContactsByID(CompanyList))
+                    ShowContacts(AM.GetContactsByID(IDList))
 
                 Case "ListViewExtension.OppList.ShowGroups"
 
@@ -851,16 +851,16 @@ Public Class Plugin
                             ' Version 12 and later use GetGroups. Older versions use
                             ' GetAssociatedGroups with the framework's group manager.
                             For Each Grp In CurrentDataSource.GetGroups(Nothing)
-                                CompanyList.Add(Grp.ID)
+                                IDList.Add(Grp.ID)
                             Next
                         Else
                             For Each Grp In CurrentDataSource.GetAssociatedGroups(AM.AppFramework.Groups)
-                                CompanyList.Add(Grp.ID)
+                                IDList.Add(Grp.ID)
                             Next
                         End If
                     Next
 
-                    ShowGroups(AM.GetGroupsByID(CompanyList))
+                    ShowGroups(AM.GetGroupsByID(IDList))
 
                 Case "ListViewExtension.OppList.ShowCompanies"
 
@@ -873,16 +873,16 @@ Public Class Plugin
                             ' Version 12 and later use GetCompanies. Older versions use
                             ' GetAssociatedCompanies with the framework's company manager.
                             For Each Cmp In CurrentDataSource.GetCompanies(Nothing)
-                                CompanyList.Add(Cmp.ID)
+                                IDList.Add(Cmp.ID)
                             Next
                         Else
                             For Each Cmp In CurrentDataSource.GetAssociatedCompanies(AM.AppFramework.Companies)
-                                CompanyList.Add(Cmp.ID)
+                                IDList.Add(Cmp.ID)
                             Next
                         End If
                     Next
 
-                    ShowCompanies(AM.GetCompaniesByID(CompanyList))
+                    ShowCompanies(AM.GetCompaniesByID(IDList))
 
             End Select
 
