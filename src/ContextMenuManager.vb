@@ -112,7 +112,7 @@ Public Class ContextMenuManager
     ''' Grid.Grid.
     ''' </summary>
     Public Function GetGrid() As GridComposite
-        Dim ReturnValue As Boolean = False
+        Dim IsListView As Boolean = False
         Dim GC As New GridComposite
 
         ' Only these five views are searched through the form's own controls. Every other view is
@@ -123,9 +123,9 @@ Public Class ContextMenuManager
         Or AM.App.CurrentViewName = AM.ActNames(enumNames.OpportunityListView) _
         Or AM.App.CurrentViewName = AM.ActNames(enumNames.TaskView) Then
             'Interesting view (list views) get whichever grid is there
-            ReturnValue = True
+            IsListView = True
         End If
-        If ReturnValue Then
+        If IsListView Then
             'Search for grid in listview controls
             For Each ctl As Control In CType(AM.App.CurrentView, Form).Controls
                 If ctl.Name.ToUpper = "PANELMAIN" Then
