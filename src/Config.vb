@@ -72,8 +72,7 @@ ByVal lpFileName As String) As Integer
     End Function
 
     Private Sub INIWrite(ByVal Section As String, ByVal Title As String, ByVal Value As String)
-        Dim Ret As Integer
-        Ret = WritePrivateProfileString(Section, Title, Value, INIFile)
+        WritePrivateProfileString(Section, Title, Value, INIFile)
     End Sub
 
     Function IniReadString(ByVal Sektion As String, Titel As String, Vorgabe As String, Laenge As Short, Datei As String) As String
@@ -92,9 +91,7 @@ ByVal lpFileName As String) As Integer
     ''' Returns nonzero on success and zero on failure.
     ''' </summary>
     Function IniWriteString(ByVal Sektion As String, Titel As String, Inhalt As String, Datei As String) As Integer
-        Dim Ret As Integer
-        Ret = WritePrivateProfileString(Sektion, Titel, Inhalt, Datei)
-        IniWriteString = Ret
+        IniWriteString = WritePrivateProfileString(Sektion, Titel, Inhalt, Datei)
     End Function
 
 

@@ -406,13 +406,11 @@ Public Class ContextMenuManager
     End Function
 
     Private Sub MeasureMenuItem(ByVal sender As Object, ByVal e As MeasureItemEventArgs)
-        Dim Args() = {sender, e}
-        InvokeMenuImageMethod("OnMeasureItem", Args)
+        InvokeMenuImageMethod("OnMeasureItem", {sender, e})
     End Sub
     Private Sub DrawItem(ByVal sender As Object, ByVal e As DrawItemEventArgs)
-        Dim Args() = {sender, e}
         ' The host draws first, so the icon is painted on top of its background and text.
-        InvokeMenuImageMethod("OnDrawItem", Args)
+        InvokeMenuImageMethod("OnDrawItem", {sender, e})
         If sender.text <> "-" Then
             For Each CME As ContextMenuEntry In Me.ContextMenuEntries
                 If sender.tag = CME.EntryKey And CME.Icon IsNot Nothing Then
