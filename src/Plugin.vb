@@ -530,7 +530,7 @@ Public Class Plugin
                         ' Logs the index of the last selected row, which is Count - 1.
                         AM.Log("Grid Count -> " & Grid.Rows.Selected.Count - 1)
 
-                        For i = 0 To CInt(Grid.Rows.Selected.Count - 1)
+                        For i = 0 To Grid.Rows.Selected.Count - 1
                             ' A selected row whose data source is not a contact is logged as ###2
                             ' and skipped. The remaining rows are still processed.
                             Try
@@ -552,7 +552,7 @@ Public Class Plugin
                         AM.Log("###1 -> " & ex.Message)
                     End Try
 
-                    AM.Log("IDs Count -> " & CStr(IDList.Count))
+                    AM.Log("IDs Count -> " & IDList.Count)
 
                     ShowCompanies(AM.GetCompaniesByID(IDList))
 
@@ -679,7 +679,7 @@ Public Class Plugin
                     ' Collects the rows that are not selected, so the resulting list is the
                     ' current one minus the selection. The index starts at 1, so row 0 is never
                     ' visited.
-                    For i = 1 To CInt(Grid.Rows.Count - 1)
+                    For i = 1 To Grid.Rows.Count - 1
                         If Grid.Rows(i).Selected = False Then
                             IDList.Add(Grid.Rows(i).DataSource.ID)
                         End If
@@ -693,7 +693,7 @@ Public Class Plugin
 
                     ' Iterates over the selected rows collection itself, so the bounds are 0 to
                     ' Count - 1.
-                    For i = 0 To CInt(Grid.Rows.Selected.Count - 1)
+                    For i = 0 To Grid.Rows.Selected.Count - 1
                         IDList.Add(Grid.Rows.Selected(i).DataSource.ID)
                     Next
 
@@ -705,7 +705,7 @@ Public Class Plugin
 
                     ' Select all and Clear selection also start at index 1 and leave row 0
                     ' unchanged.
-                    For i = 1 To CInt(Grid.Rows.Count - 1)
+                    For i = 1 To Grid.Rows.Count - 1
                         Grid.Rows(i).Selected = True
                     Next
 
@@ -713,7 +713,7 @@ Public Class Plugin
 
                     Dim i As Integer
 
-                    For i = 1 To CInt(Grid.Rows.Count - 1)
+                    For i = 1 To Grid.Rows.Count - 1
                         Grid.Rows(i).Selected = False
                     Next
 
@@ -725,7 +725,7 @@ Public Class Plugin
 
                     Dim i As Integer
 
-                    For i = 0 To CInt(Grid.Rows.Selected.Count - 1)
+                    For i = 0 To Grid.Rows.Selected.Count - 1
                         Cmp = DirectCast(Grid.Rows.Selected(i).DataSource, Act.Framework.Companies.Company)
 
                         ' Only linked contacts are collected, not every contact of the company.
@@ -741,7 +741,7 @@ Public Class Plugin
 
                     Dim i As Integer
 
-                    For i = 1 To CInt(Grid.Rows.Count - 1)
+                    For i = 1 To Grid.Rows.Count - 1
                         If Grid.Rows(i).Selected = False Then
                             IDList.Add(Grid.Rows(i).DataSource.ID)
                         End If
@@ -753,7 +753,7 @@ Public Class Plugin
 
                     Dim i As Integer
 
-                    For i = 0 To CInt(Grid.Rows.Selected.Count - 1)
+                    For i = 0 To Grid.Rows.Selected.Count - 1
                         IDList.Add(Grid.Rows.Selected(i).DataSource.ID)
                     Next
 
@@ -763,7 +763,7 @@ Public Class Plugin
 
                     Dim i As Integer
 
-                    For i = 1 To CInt(Grid.Rows.Count - 1)
+                    For i = 1 To Grid.Rows.Count - 1
                         Grid.Rows(i).Selected = True
                     Next
 
@@ -771,7 +771,7 @@ Public Class Plugin
 
                     Dim i As Integer
 
-                    For i = 1 To CInt(Grid.Rows.Count - 1)
+                    For i = 1 To Grid.Rows.Count - 1
                         Grid.Rows(i).Selected = False
                     Next
 
@@ -783,7 +783,7 @@ Public Class Plugin
 
                     Dim i As Integer
 
-                    For i = 0 To CInt(Grid.Rows.Selected.Count - 1)
+                    For i = 0 To Grid.Rows.Selected.Count - 1
                         Grp = DirectCast(Grid.Rows.Selected(i).DataSource, Act.Framework.Groups.Group)
 
                         ' GetContacts returns all group contacts, the same total the group detail
@@ -804,7 +804,7 @@ Public Class Plugin
 
                     Dim i As Integer
 
-                    For i = 1 To CInt(Grid.Rows.Count - 1)
+                    For i = 1 To Grid.Rows.Count - 1
                         Grid.Rows(i).Selected = True
                     Next
 
@@ -812,7 +812,7 @@ Public Class Plugin
 
                     Dim i As Integer
 
-                    For i = 1 To CInt(Grid.Rows.Count - 1)
+                    For i = 1 To Grid.Rows.Count - 1
                         Grid.Rows(i).Selected = False
                     Next
 
@@ -824,7 +824,7 @@ Public Class Plugin
                     ' The data source is held as Object because the opportunity API differs by
                     ' version. Version 12 and later return several contacts. Older versions return
                     ' one contact or Nothing, and Nothing is skipped.
-                    For i = 0 To CInt(Grid.Rows.Selected.Count - 1)
+                    For i = 0 To Grid.Rows.Selected.Count - 1
                         CurrentDataSource = Grid.Rows.Selected(i).DataSource
                         If AM.ActVersion >= 12 Then
                             For Each Cnt In CurrentDataSource.GetContacts(Nothing)
@@ -845,7 +845,7 @@ Public Class Plugin
                     Dim i As Integer
                     Dim CurrentDataSource As Object
 
-                    For i = 0 To CInt(Grid.Rows.Selected.Count - 1)
+                    For i = 0 To Grid.Rows.Selected.Count - 1
                         CurrentDataSource = Grid.Rows.Selected(i).DataSource
                         If AM.ActVersion >= 12 Then
                             ' Version 12 and later use GetGroups. Older versions use
@@ -867,7 +867,7 @@ Public Class Plugin
                     Dim i As Integer
                     Dim CurrentDataSource As Object
 
-                    For i = 0 To CInt(Grid.Rows.Selected.Count - 1)
+                    For i = 0 To Grid.Rows.Selected.Count - 1
                         CurrentDataSource = Grid.Rows.Selected(i).DataSource
                         If AM.ActVersion >= 12 Then
                             ' Version 12 and later use GetCompanies. Older versions use
