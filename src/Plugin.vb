@@ -33,12 +33,12 @@ Public Class Plugin
     ''' Thread-pool timer that computes the counts off the UI thread. It only writes the
     ''' ViewBarLabel string and never touches UI controls.
     ''' </summary>
-    Private WithEvents T1 As Timers.Timer
+    Private WithEvents CountTimer As Timers.Timer
     ''' <summary>
     ''' UI-thread timer. All writes to the view bar or status bar happen here, so they stay on the
     ''' thread that owns the controls.
     ''' </summary>
-    Private WithEvents T2 As Windows.Forms.Timer
+    Private WithEvents LabelTimer As Windows.Forms.Timer
 
     Public Sub OnLoad(ByVal actApp As Act.UI.ActApplication) Implements Act.UI.IPlugin.OnLoad
 
@@ -46,15 +46,15 @@ Public Class Plugin
         AM = New ActManager(actApp)
 
         ' Both timers start out stopped. Enabled followed by Stop leaves them idle until
-        ' RefreshCount or T2_Tick starts them. Each fires 200 ms after being started.
-        T1 = New Timers.Timer
-        T1.Interval = 200
-        T1.Enabled = True
-        T1.Stop()
-        T2 = New Windows.Forms.Timer
-        T2.Interval = 200
-        T2.Enabled = True
-        T2.Stop()
+        ' RefreshCount or LabelTimer_Tick starts them. Each fires 200 ms after being started.
+        CountTimer = New Timers.Timer
+        CountTimer.Interval = 200
+        CountTimer.Enabled = True
+        CountTimer.Stop()
+        LabelTimer = New Windows.Forms.Timer
+        LabelTimer.Interval = 200
+        LabelTimer.Enabled = True
+        LabelTimer.Stop()
 
     End Sub
 
@@ -109,24 +109,24 @@ Public Class Plugin
     ''' </summary>
     Private Sub RefreshCount()
 
-        ' "..." is the signal T2_Tick reads as "show the placeholder and start counting".
+        ' "..." is the signal LabelTimer_Tick reads as "show the placeholder and start counting".
         ViewBarLabel = "..."
 
         Try
             If AM.Config.ShowCompanyCount = True Then
                 If _App.CurrentViewName = "Act.UI.ICompanyListView" Then
-                    T2.Start()
+                    LabelTimer.Start()
                 End If
                 If _App.CurrentViewName = "Act.UI.ICompanyDetailView" Then
-                    T2.Start()
+                    LabelTimer.Start()
                 End If
             End If
             If AM.Config.ShowGroupCount = True Then
                 If _App.CurrentViewName = "Act.UI.IGroupListView" Then
-                    T2.Start()
+                    LabelTimer.Start()
                 End If
                 If _App.CurrentViewName = "Act.UI.IGroupDetailView" Then
-                    T2.Start()
+                    LabelTimer.Start()
                 End If
             End If
         Catch exc As Exception
@@ -136,11 +136,11 @@ Public Class Plugin
 
     ''' <summary>
     ''' Small state machine driven by ViewBarLabel. "..." means show the view name with "..." and
-    ''' start T1. Any other non-empty text is the finished label: write it, clear the field and
-    ''' stop. An empty string means T1 has not produced a label yet, so the tick does nothing and T2
-    ''' keeps running.
+    ''' start CountTimer. Any other non-empty text is the finished label: write it, clear the field
+    ''' and stop. An empty string means CountTimer has not produced a label yet, so the tick does
+    ''' nothing and LabelTimer keeps running.
     ''' </summary>
-    Private Sub T2_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles T2.Tick
+    Private Sub LabelTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles LabelTimer.Tick
 
         If ViewBarLabel = "..." Then
             ' Versions below 12 write to the explorer view bar label. Version 12 and later use the
@@ -151,9 +151,9 @@ Public Class Plugin
                 _App.StatusBarTextCenter = _App.CurrentView.InterfaceDisplayName() & "..."
             End If
             ViewBarLabel = "..."
-            ' Counting runs on T1's thread so large lists do not block the UI. T2 keeps ticking
-            ' and picks up the result.
-            T1.Start()
+            ' Counting runs on CountTimer's thread so large lists do not block the UI. LabelTimer
+            ' keeps ticking and picks up the result.
+            CountTimer.Start()
         Else
             If ViewBarLabel <> "" Then
                 If AM.ActVersion < 12 Then
@@ -162,7 +162,7 @@ Public Class Plugin
                     _App.StatusBarTextCenter = ViewBarLabel
                 End If
                 ViewBarLabel = ""
-                T2.Stop()
+                LabelTimer.Stop()
             End If
         End If
 
@@ -173,16 +173,16 @@ Public Class Plugin
     ''' name matches sets ViewBarLabel. That is why CountHigh and CountLow can be shared across the
     ''' blocks without adding up.
     ''' </summary>
-    Private Sub T1_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles T1.Elapsed
+    Private Sub CountTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles CountTimer.Elapsed
 
         ' AutoReset is left at its default, so the timer is stopped first to make each Start
         ' produce a single count.
-        T1.Stop()
+        CountTimer.Stop()
 
         Dim CountLow As Integer = 0
         Dim CountHigh As Integer = 0
         ' Clearing the field ends the "..." phase. If no view matches, or the matching block
-        ' throws, it stays empty and T2 writes nothing.
+        ' throws, it stays empty and LabelTimer writes nothing.
         ViewBarLabel = ""
         Dim lowtext As String
         Dim hightext As String
